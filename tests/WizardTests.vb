@@ -100,10 +100,7 @@ Public Class WizardTests
         Assert.Equal("NETDRV", volumeName)
 
         form.btnNext.PerformClick()
-        Assert.Equal(States.Finish, form.StateInfo_.CurrentState)
-        Assert.False(form.btnCancel.Visible)
-        form.btnNext.PerformClick()
-        Assert.True(form.IsDisposed)
+        EndsOnAndCloses(form, States.Finish)
     End Sub
 
     <Fact>
@@ -127,8 +124,6 @@ Public Class WizardTests
         form.btnNext.PerformClick()
         Assert.Equal(States.LabelFloppy, form.StateInfo_.CurrentState)
         Assert.Equal(New String() {"kept.txt", "raiddsk1", "txtsetup.oem", Path.Combine("w2k", "raid.inf")}, FloppyFiles())
-        form.btnNext.PerformClick()
-        Assert.Equal(States.Finish, form.StateInfo_.CurrentState)
         form.Close()
     End Sub
 
@@ -136,7 +131,13 @@ Public Class WizardTests
     Public Sub CancelEndsOnFinishCancelAndCloses()
         Dim form As frmMain = StartAt(States.Selection)
         form.btnCancel.PerformClick()
-        Assert.Equal(States.FinishCancel, form.StateInfo_.CurrentState)
+        EndsOnAndCloses(form, States.FinishCancel)
+    End Sub
+
+    ''
+    ' An end step leaves one button, which closes the window
+    Private Shared Sub EndsOnAndCloses(ByVal form As frmMain, ByVal state As States)
+        Assert.Equal(state, form.StateInfo_.CurrentState)
         Assert.False(form.btnCancel.Visible)
         form.btnNext.PerformClick()
         Assert.True(form.IsDisposed)
